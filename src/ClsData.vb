@@ -427,7 +427,7 @@ Public Class ClsData
 
         ' add parameters 
         Dim par As SqlParameter
-        For i = 1 To ArrParms.Length - 1
+        For i = 0 To ArrParms.Length - 1
             Fld = CType(ArrParms.GetValue(i), aFieldParm)
             par = New SqlParameter("@" & Fld.FieldNm, Fld.FieldType)
             par.Value = Fld.FieldValue

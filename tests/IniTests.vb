@@ -1,0 +1,27 @@
+Imports System.IO
+Imports Xunit
+
+Public Class IniTests
+    <Fact>
+    Public Sub SaveUiniThenGetUiniReadsBackAndReplaces()
+        Dim ini = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".ini")
+        Assert.True(SaveUini("Parm", "Color", "blue", ini))
+        Assert.Equal("blue", GetUini("Parm", "Color", "none", ini))
+        Assert.Equal("none", GetUini("Parm", "Size", "none", ini))
+        Assert.True(SaveUini("Parm", "Color", "green", ini))
+        Assert.Equal("green", GetUini("Parm", "Color", "none", ini))
+    End Sub
+
+    <Fact>
+    Public Sub OledbConnectionStringNamesTheMdbFromConfigIni()
+        Dim ini = Path.Combine(My.Application.Info.DirectoryPath, "config.ini")
+        File.WriteAllText(ini, "[Parm]" & vbLf & "MdbPathFile=/data/words.mdb" & vbLf)
+        Try
+            Dim cnn = ClsData_oledb.GetCnnString()
+            Assert.StartsWith("Provider=Microsoft.Jet.OLEDB.4.0;", cnn)
+            Assert.EndsWith(";Data Source=/data/words.mdb", cnn)
+        Finally
+            File.Delete(ini)
+        End Try
+    End Sub
+End Class
