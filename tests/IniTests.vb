@@ -13,6 +13,17 @@ Public Class IniTests
     End Sub
 
     <Fact>
+    Public Sub IniSectionsStayApartAndLongValuesAreCut()
+        Dim ini = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString("N") & ".ini")
+        SaveUini("A", "Key", "1", ini)
+        SaveUini("B", "Key", "2", ini)
+        SaveUini("B", "Long", New String("x"c, 300), ini)
+        Assert.Equal("1", GetUini("A", "Key", "-", ini))
+        Assert.Equal("2", GetUini("B", "Key", "-", ini))
+        Assert.Equal(254, GetUini("B", "Long", "-", ini).Length)
+    End Sub
+
+    <Fact>
     Public Sub OledbConnectionStringNamesTheMdbFromConfigIni()
         Dim ini = Path.Combine(My.Application.Info.DirectoryPath, "config.ini")
         File.WriteAllText(ini, "[Parm]" & vbLf & "MdbPathFile=/data/words.mdb" & vbLf)
