@@ -356,7 +356,7 @@ Public Class ClsData_oledb
             aField = ArrParms.GetValue(i)
             parm = cmd.CreateParameter
             parm.ParameterName = aField.FieldNm
-            parm.DbType = aField.FieldType
+            parm.DbType = New SqlClient.SqlParameter(aField.FieldNm, aField.FieldType).DbType
             parm.Value = aField.FieldValue
             parm.Direction = ParameterDirection.Input
             cmd.Parameters.Add(parm)
