@@ -69,8 +69,8 @@ Public Class ClsData
 
     End Function
     Public Function GetReader(ByVal ssql As String) As SqlDataReader
+        Dim sqlCnn As New SqlConnection  'create sql connection 
         Try
-            Dim sqlCnn As New SqlConnection  'create sql connection 
             sqlCnn.ConnectionString = sCnn ' set connection value
             sqlCnn.Open() ' open 
 
@@ -83,6 +83,8 @@ Public Class ClsData
             Return sqlcom.ExecuteReader(CommandBehavior.CloseConnection)
 
         Catch ex As Exception
+            sqlCnn.Close()
+            sqlCnn.Dispose()
             Throw (ex)
 
         End Try
@@ -107,11 +109,12 @@ Public Class ClsData
         End Try
 
 
-        ndt.Load(datread)
-
-
-        ' close things 
-        datread.Close()
+        Try
+            ndt.Load(datread)
+        Finally
+            ' close things 
+            datread.Close()
+        End Try
 
         ' return value    
         Return ndt
@@ -184,6 +187,7 @@ Public Class ClsData
                 Cnn0.Close()
                 Cnn0.Dispose()
             End If
+            Cnn0 = Nothing
         End If
     End Sub
 
@@ -366,6 +370,7 @@ Public Class ClsData
         Dim objData As New ClsData
         Dim strSql = "select ID,WD,PH,SH,PT,ST from Word"
         Dim tab As DataTable = objData.GetDataTable(strSql)
+        objData.Close()
 
         Dim PrimaryKeys(0) As DataColumn
         PrimaryKeys(0) = tab.Columns("WD")
@@ -401,11 +406,11 @@ Public Class ClsData
 
         Catch ex As Exception
             Throw (ex)
+        Finally
+            ' at last close cnn, command 
+            Cnn.Close()
+            Cnn.Dispose()
         End Try
-
-        ' at last close cnn, command 
-        Cnn.Close()
-        Cnn.Dispose()
 
     End Function
 
@@ -437,10 +442,14 @@ Public Class ClsData
 
         Next
 
-        Dim rtn As Integer = sCom.ExecuteNonQuery
-        ' at last close cnn, command 
-        Cnn.Close()
-        Cnn.Dispose()
+        Dim rtn As Integer
+        Try
+            rtn = sCom.ExecuteNonQuery
+        Finally
+            ' at last close cnn, command 
+            Cnn.Close()
+            Cnn.Dispose()
+        End Try
 
         Return CStr(rtn)
 
@@ -455,7 +464,7 @@ Public Class ClsData
         sqlCnn.Open()
         '
         Dim rtnValue As SqlDataReader = Nothing
-        Dim Trans As SqlTransaction = sqlCnn.BeginTransaction
+        Dim Trans As SqlTransaction = sqlCnn.BeginTransaction(IsolationLevel.Serializable)
         Try
             Dim sqlcom As New SqlCommand(sqlStr, sqlCnn, Trans)
             ' read for  result
@@ -476,13 +485,14 @@ Public Class ClsData
             Trans.Commit()
 
         Catch ex As Exception
-            rtnValue.Close()
+            If rtnValue IsNot Nothing Then rtnValue.Close()
             Trans.Rollback()
             Throw (ex)
 
+        Finally
+            sqlCnn.Close()
+            sqlCnn.Dispose()
         End Try
-        sqlCnn.Close()
-        sqlCnn.Dispose()
 
     End Function
 

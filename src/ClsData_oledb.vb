@@ -3,14 +3,15 @@ Imports System.Data.OleDb
 Public Class ClsData_oledb
 
     ''' <summary>
-    ''' Shared field: every constructor overwrites the one connection string used by all instances,
-    ''' so the most recently built instance decides which database every instance talks to.
+    ''' Each instance keeps the connection string it was built with.
     ''' </summary>
-    Private Shared sCnn As String
+    Private sCnn As String
+    ' The string built from config.ini, shared by all instances.
+    Private Shared sIniCnn As String
 
     ''' <summary>
-    ''' Goes through GetCnnString, which reads the config file only while no string has been set
-    ''' yet; an earlier instance's string is kept.
+    ''' Goes through GetCnnString, which reads the config file only once per process; a string
+    ''' given to another instance is not used.
     ''' </summary>
     Public Sub New()
         '带盘符的完整的MDB文件路径
@@ -48,17 +49,17 @@ Public Class ClsData_oledb
     Public Shared Function GetCnnString() As String
         '连接数据库
 
-        If sCnn = "" Then
+        If sIniCnn = "" Then
             Dim CnnString As String
             Dim iniPathFile As String = My.Application.Info.DirectoryPath & "\" & "config.ini"
             ' MdbPathFile under the Parm section of config.ini beside the executable, with "" as
             ' the default.
             Dim MdbPathFile As String = GetUini("Parm", "MdbPathFile", "", iniPathFile)
             CnnString = "Provider=Microsoft.Jet.OLEDB.4.0;Persist Security Info=true;Jet OLEDB:Database password=;Data Source=" & MdbPathFile   '无密码
-            sCnn = CnnString
+            sIniCnn = CnnString
 
         End If
-        Return sCnn
+        Return sIniCnn
     End Function
 
     ''' <summary>
@@ -88,9 +89,9 @@ Public Class ClsData_oledb
     ''' </summary>
     Public Function GetReader(ByVal ssql As String) As OleDbDataReader
         '请使用完后就执行reader.close
+        Dim cnn As New OleDbConnection()
         Try
             '连接数据库
-            Dim cnn As New OleDbConnection()
             Dim cmd As OleDbCommand
 
             cnn.ConnectionString = sCnn
@@ -101,6 +102,8 @@ Public Class ClsData_oledb
             Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
         Catch ex As Exception
+            cnn.Close()
+            cnn.Dispose()
             Throw ex
         End Try
 
@@ -132,11 +135,13 @@ Public Class ClsData_oledb
             Throw ex
         End Try
 
-        datatab.Load(reader)
-
-        reader.Close()
-        cnn.Close()
-        cnn.Dispose()
+        Try
+            datatab.Load(reader)
+        Finally
+            reader.Close()
+            cnn.Close()
+            cnn.Dispose()
+        End Try
         Return datatab
 
 
@@ -176,10 +181,10 @@ Public Class ClsData_oledb
             End If
         Catch ex As Exception
             Throw ex
+        Finally
+            cnn.Close()
+            cnn.Dispose()
         End Try
-
-        cnn.Close()
-        cnn.Dispose()
 
         Return S_Val
 
@@ -195,12 +200,12 @@ Public Class ClsData_oledb
     Public Function ExeNonQuerySQL(ByVal strSQL As String) As Long
         '用实例（.ExeNonQuerySQL)执行不返回数据时的INSERT UPDATE DELETE 语句，返回受影响记录数"""""""""""""""""""""""""""""""""""""""""""""""""""
 
+        Dim cnn As OleDbConnection
+        cnn = New OleDbConnection()
         Try
             '连接数据库
-            Dim cnn As OleDbConnection
             Dim cmd As OleDbCommand
 
-            cnn = New OleDbConnection()
             cnn.ConnectionString = sCnn
             cnn.Open()
 
@@ -216,6 +221,8 @@ Public Class ClsData_oledb
 
             Return RowsAffected
         Catch ex As Exception
+            cnn.Close()
+            cnn.Dispose()
             Throw ex
 
         End Try
@@ -228,12 +235,12 @@ Public Class ClsData_oledb
     Public Function ExeQuerySQLDs(ByVal strsql As String) As DataSet
         '用实例（.ExeQuerySQLDs）执行sql语句返回DataSet,DS一个个表
 
+        Dim cnn As OleDbConnection
+        cnn = New OleDbConnection()
         Try
             '连接数据库
-            Dim cnn As OleDbConnection
             Dim cmd As OleDbCommand
 
-            cnn = New OleDbConnection()
             cnn.ConnectionString = sCnn
             cnn.Open()
 
@@ -245,6 +252,8 @@ Public Class ClsData_oledb
             cnn.Close()
             Return ds
         Catch ex As Exception
+            cnn.Close()
+            cnn.Dispose()
             Throw ex
         End Try
 
@@ -288,9 +297,11 @@ Public Class ClsData_oledb
         Next
 
         Try
-            rs = cmd.ExecuteReader
+            rs = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return rs
         Catch
+            cnn.Close()
+            cnn.Dispose()
             Return Nothing
         End Try
 
@@ -421,10 +432,10 @@ Public Class ClsData_oledb
         Catch ex
             Throw ex
 
+        Finally
+            cnn.Close()
+            cnn.Dispose()
         End Try
-
-        cnn.Close()
-        cnn.Dispose()
 
 
         Return S_Val

@@ -112,6 +112,12 @@ Public Class ClsDataTests
         Finally
             data.ExeNonQuerySQL("INSERT INTO config (KeyNm, KeyVAL) VALUES ('cuUserNo', " & first + 2 & ")")
         End Try
+        data.ExeNonQuerySQL("drop table config")
+        Try
+            Assert.Contains("config", Assert.Throws(Of SqlException)(Function() data.getNewUserNo()).Message)
+        Finally
+            data.ExeNonQuerySQL("CREATE TABLE config (KeyNm NVARCHAR(50) NOT NULL PRIMARY KEY, KeyVAL INT NOT NULL); INSERT INTO config (KeyNm, KeyVAL) VALUES ('cuUserNo', " & first + 2 & ")")
+        End Try
     End Sub
 
     <Fact>
