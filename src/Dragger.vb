@@ -116,6 +116,8 @@ Public Class Dragger
 
 
         element.ReleaseMouseCapture()
+        ' With no drag started there is no press point, so no movement is reported.
+        If Not isMouseCaptured Then op0 = np
 
         isMouseCaptured = False
         RaiseEvent DragedOffset(element, np.X - op0.X, np.Y - op0.Y)

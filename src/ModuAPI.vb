@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 Public Module ModuAPI
     Public Declare Auto Function EndDialog Lib "user32" Alias "EndDialog" (ByVal hDlg As IntPtr, _
-                       ByRef nResult As IntPtr) As Boolean
+                       ByVal nResult As IntPtr) As Boolean
 
     'VB.NET GetPrivateProfileString
     Public Declare Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringA" ( _
@@ -25,7 +25,7 @@ Public Module ModuAPI
                                               ByVal NewString As String, _
                                               ByVal Filename As String) As Integer
 
-    Public Declare Auto Function PostMessage Lib "user32" Alias "PostMessage" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Long) As Integer
+    Public Declare Auto Function PostMessage Lib "user32" Alias "PostMessage" (ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As IntPtr) As Integer
 
     ''' <summary>
     ''' Returns 0 when no window matches. Passing Nothing for either string matches any value.
@@ -45,10 +45,10 @@ Public Module ModuAPI
     Public Declare Function SetCursorPos Lib "user32" Alias "SetCursorPos" (ByVal x As Integer, ByVal y As Integer) As Integer
     Public Declare Function GetWindowRect Lib "user32" Alias "GetWindowRect" (ByVal hwnd As Integer, ByRef lpRect As myRECT) As Integer
     Public Structure myRECT
-        Dim Left As Long
-        Dim Top As Long
-        Dim Right As Long
-        Dim Bottom As Long
+        Dim Left As Integer
+        Dim Top As Integer
+        Dim Right As Integer
+        Dim Bottom As Integer
     End Structure
 
     Public Declare Function SetWindowPos Lib "user32" Alias "SetWindowPos" (ByVal hwnd As Integer, ByVal hWndInsertAfter As Integer, ByVal x As Integer, ByVal y As Integer, ByVal cx As Integer, ByVal cy As Integer, ByVal wFlags As Integer) As Integer

@@ -134,10 +134,10 @@ Public Module ModuFuns
 #Region "注册表"
 #Region "程序setting设置"
     Public Sub SaveSettingC(ByVal AppName As String, ByVal skey As String, ByVal sValue As String)
-        SaveReg_Current_User("HKEY_CURRENT_USER\SOFTWARE\RALRITO\" & AppName, skey, sValue)
+        SaveReg_Current_User(AppName, skey, sValue)
     End Sub
     Public Function GetSettingC(ByVal AppName As String, ByVal skey As String, ByVal DefVal As String) As String
-        Return GetReg_Current_User("HKEY_CURRENT_USER\SOFTWARE\RALRITO\" & AppName, skey, DefVal)
+        Return GetReg_Current_User(AppName, skey, DefVal)
     End Function
 #End Region
     ''' <summary>
@@ -237,11 +237,15 @@ Public Module ModuFuns
             objResp = DirectCast(objWebReq.GetResponse(), HttpWebResponse)
 
             ' Only the "OK" description counts, so other success codes such as 204 return False.
-            If objResp.StatusDescription.ToString.ToUpper = "OK" Then
-                Return True
-            Else
-                Return False
-            End If
+            Try
+                If objResp.StatusDescription.ToString.ToUpper = "OK" Then
+                    Return True
+                Else
+                    Return False
+                End If
+            Finally
+                objResp.Close()
+            End Try
         Catch ex As WebException
             Return False
         End Try
@@ -401,24 +405,25 @@ Public Module ModuFuns
 #End Region
 #Region "GET 系统当前时间20130701215100000"
     Public Function GetYYYYMMDDHHmmss(Optional ByVal bolWithMillisecond As Boolean = False) As String
-        Dim CurDay As String = Date.Today.Year.ToString
-        Dim sMonth As String = Date.Today.Month.ToString
+        Dim CurNow As Date = Date.Now
+        Dim CurDay As String = CurNow.Year.ToString
+        Dim sMonth As String = CurNow.Month.ToString
         If Val(sMonth) < 10 Then sMonth = "0" & sMonth
 
-        Dim sDay As String = Date.Today.Day.ToString
+        Dim sDay As String = CurNow.Day.ToString
         If Val(sDay) < 10 Then sDay = "0" & sDay
 
-        Dim sHour As String = Date.Now.Hour.ToString
+        Dim sHour As String = CurNow.Hour.ToString
         If Val(sHour) < 10 Then sHour = "0" & sHour
 
-        Dim sMinute As String = Date.Now.Minute.ToString
+        Dim sMinute As String = CurNow.Minute.ToString
         If Val(sMinute) < 10 Then sMinute = "0" & sMinute
 
-        Dim sSecond As String = Date.Now.Second.ToString
+        Dim sSecond As String = CurNow.Second.ToString
         If Val(sSecond) < 10 Then sSecond = "0" & sSecond
         Dim sMsecond As String = ""
         If bolWithMillisecond Then
-            sMsecond = Date.Now.Millisecond.ToString
+            sMsecond = CurNow.Millisecond.ToString
             ' Milliseconds are padded to four digits, e.g. 7 becomes "0007", so the result is 18
             ' characters. Without milliseconds it is 14 characters, yyyyMMddHHmmss.
             Select Case sMsecond.Length - 1

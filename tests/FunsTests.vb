@@ -43,14 +43,16 @@ Public Class FunsTests
         listener.Start()
         Dim server = Threading.Tasks.Task.Run(
             Sub()
-                For i = 1 To 2
+                For i = 1 To 4
                     Dim ctx = listener.GetContext()
                     ctx.Response.StatusCode = If(ctx.Request.Url.AbsolutePath = "/page", 200, 404)
                     ctx.Response.Close()
                 Next
             End Sub)
         Try
-            Assert.True(ExistUrl("http://127.0.0.1:" & port & "/page"))
+            For i = 1 To 3 ' more than the two connections allowed to one host
+                Assert.True(ExistUrl("http://127.0.0.1:" & port & "/page"))
+            Next
             Assert.False(ExistUrl("http://127.0.0.1:" & port & "/missing"))
         Finally
             server.Wait(5000)
