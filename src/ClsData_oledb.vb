@@ -200,8 +200,7 @@ Public Class ClsData_oledb
     Public Function ExeNonQuerySQL(ByVal strSQL As String) As Long
         '用实例（.ExeNonQuerySQL)执行不返回数据时的INSERT UPDATE DELETE 语句，返回受影响记录数"""""""""""""""""""""""""""""""""""""""""""""""""""
 
-        Dim cnn As OleDbConnection
-        cnn = New OleDbConnection()
+        Dim cnn As New OleDbConnection()
         Try
             '连接数据库
             Dim cmd As OleDbCommand
@@ -216,15 +215,13 @@ Public Class ClsData_oledb
             Dim RowsAffected As Long
             RowsAffected = CType(cmd.ExecuteNonQuery(), Long)
 
-            cnn.Close()
-            cnn.Dispose()
-
             Return RowsAffected
         Catch ex As Exception
-            cnn.Close()
-            cnn.Dispose()
             Throw ex
 
+        Finally
+            cnn.Close()
+            cnn.Dispose()
         End Try
 
     End Function
@@ -235,8 +232,7 @@ Public Class ClsData_oledb
     Public Function ExeQuerySQLDs(ByVal strsql As String) As DataSet
         '用实例（.ExeQuerySQLDs）执行sql语句返回DataSet,DS一个个表
 
-        Dim cnn As OleDbConnection
-        cnn = New OleDbConnection()
+        Dim cnn As New OleDbConnection()
         Try
             '连接数据库
             Dim cmd As OleDbCommand
@@ -249,12 +245,12 @@ Public Class ClsData_oledb
             Dim da As New OleDbDataAdapter(cmd)
             da.Fill(ds)
 
-            cnn.Close()
             Return ds
         Catch ex As Exception
+            Throw ex
+        Finally
             cnn.Close()
             cnn.Dispose()
-            Throw ex
         End Try
 
     End Function
