@@ -267,18 +267,18 @@ Public Class ClsData_oledb
         Dim rs As OleDbDataReader
         Dim cmd As OleDbCommand
         Dim strSql As String = ""
-        Dim AModuFeild As aFieldParm
+        Dim aField As aFieldParm
         Dim AWhereCmd As String
 
 
-        AModuFeild = ArrParms.GetValue(0)
-        AWhereCmd = AModuFeild.FieldNm & "=" & "?"
+        aField = ArrParms.GetValue(0)
+        AWhereCmd = aField.FieldNm & "=" & "?"
 
         Dim i As Int16
         ' Starts at 1 because element 0 has already seeded the clause without a leading " and ".
         For i = 1 To ArrParms.Length - 1
-            AModuFeild = ArrParms.GetValue(i)
-            AWhereCmd = AWhereCmd & " and " & AModuFeild.FieldNm & "=" & "?"
+            aField = ArrParms.GetValue(i)
+            AWhereCmd = AWhereCmd & " and " & aField.FieldNm & "=" & "?"
         Next
         strSql = strSel & " where " & AWhereCmd
         
@@ -288,8 +288,8 @@ Public Class ClsData_oledb
         cmd = New OleDbCommand(strSql, cnn)
 
         For i = 0 To ArrParms.Length - 1
-            AModuFeild = ArrParms.GetValue(i)
-            cmd.Parameters.Add(New OleDbParameter(AModuFeild.FieldNm, AModuFeild.FieldValue))
+            aField = ArrParms.GetValue(i)
+            cmd.Parameters.Add(New OleDbParameter(aField.FieldNm, aField.FieldValue))
         Next
 
         Try

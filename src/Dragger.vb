@@ -22,7 +22,7 @@ Public Class Dragger
 
     Public Delegate Sub DragingOffsetEventHandler(ByVal sender As Object, ByVal MovX As Double, ByVal MovY As Double)
     Public Event DragingOffset As DragingOffsetEventHandler
-    Public Delegate Sub DragedOffsetEventHandler(ByVal sender As Object, ByVal MovY As Double, ByVal p2 As Double)
+    Public Delegate Sub DragedOffsetEventHandler(ByVal sender As Object, ByVal MovX As Double, ByVal MovY As Double)
     Public Event DragedOffset As DragedOffsetEventHandler
 
     Public Sub New(ByVal e As UIElement, ByVal ParentVisual As Canvas)
@@ -83,18 +83,18 @@ Public Class Dragger
         ' Events fire only when the pointer has actually moved.
         If np <> op Then
 
-            Dim nv As Double
-            Dim ov As Double
+            Dim newLeft As Double
+            Dim newTop As Double
             ' Left and Top must be set on the element beforehand. Their default is NaN, and NaN
             ' plus any delta stays NaN, so an element without them never moves.
-            ov = CDbl(element.GetValue(Canvas.TopProperty))
-            nv = CDbl(element.GetValue(Canvas.LeftProperty))
+            newTop = CDbl(element.GetValue(Canvas.TopProperty))
+            newLeft = CDbl(element.GetValue(Canvas.LeftProperty))
             ' Example: op (10,10) and np (15,12) move the element 5 right and 2 down.
-            ov += np.Y - op.Y
-            nv += np.X - op.X
+            newTop += np.Y - op.Y
+            newLeft += np.X - op.X
 
-            element.SetValue(Canvas.TopProperty, ov)
-            element.SetValue(Canvas.LeftProperty, nv)
+            element.SetValue(Canvas.TopProperty, newTop)
+            element.SetValue(Canvas.LeftProperty, newLeft)
 
 
             RaiseEvent Draging(element, Canvas.GetLeft(element), Canvas.GetTop(element))
@@ -127,18 +127,18 @@ Public Class Dragger
 
     End Sub
     Private Sub AdjustBackCanHeight()
-        Dim thtop As Double = 0
+        Dim childBottom As Double = 0
         For m = 0 To Me.parentVis.Children.Count - 1
-            Dim xh As Object = parentVis.Children.Item(m)
+            Dim child As Object = parentVis.Children.Item(m)
 
-            thtop = xh.ActualHeight + xh.getvalue(Canvas.TopProperty)
+            childBottom = child.ActualHeight + child.getvalue(Canvas.TopProperty)
 
-            If thtop < maxH Then
+            If childBottom < maxH Then
                 '如果画布大小已经比子元素大，就不会保存
             Else
-                If thtop - parentVis.ActualHeight > 10 Then
-                    maxH = thtop
-                    parentVis.Height = parentVis.ActualHeight + thtop + 10
+                If childBottom - parentVis.ActualHeight > 10 Then
+                    maxH = childBottom
+                    parentVis.Height = parentVis.ActualHeight + childBottom + 10
                 End If
             End If
         Next

@@ -29,17 +29,17 @@ Public Module ModuAnimal
         ' Create a ColorAnimation from  
         ' fColor to tColor. 
         ' ****************************** 
-        Dim myDoubleAnimation As New ColorAnimation
-        myDoubleAnimation.From = fColor
-        myDoubleAnimation.To = tColor
+        Dim myColorAnimation As New ColorAnimation
+        myColorAnimation.From = fColor
+        myColorAnimation.To = tColor
 
         ' DurTimes is in seconds. For example, 0.5 gives a 500 ms fade, and AutoReverse makes one
         ' full cycle 1 s.
-        myDoubleAnimation.Duration = New Duration(TimeSpan.FromSeconds(DurTimes))
-        myDoubleAnimation.AutoReverse = bolAutoReverse
+        myColorAnimation.Duration = New Duration(TimeSpan.FromSeconds(DurTimes))
+        myColorAnimation.AutoReverse = bolAutoReverse
         If bolRept Then
             ' Without bolRept the animation runs once and keeps its final value.
-            myDoubleAnimation.RepeatBehavior = RepeatBehavior.Forever
+            myColorAnimation.RepeatBehavior = RepeatBehavior.Forever
         End If
 
         ' ****************************** 
@@ -47,12 +47,12 @@ Public Module ModuAnimal
         ' the brush's Color property. 
         ' ****************************** 
         Dim myStoryboard As New Storyboard
-        myStoryboard.Children.Add(myDoubleAnimation)
+        myStoryboard.Children.Add(myColorAnimation)
         ' The storyboard targets the brush object itself, so no NameScope is needed. The brush
         ' starts animating before it is attached below, so the element receives it already in
         ' motion.
-        Storyboard.SetTarget(myDoubleAnimation, mySolidColorBrush)
-        Storyboard.SetTargetProperty(myDoubleAnimation, _
+        Storyboard.SetTarget(myColorAnimation, mySolidColorBrush)
+        Storyboard.SetTargetProperty(myColorAnimation, _
           New PropertyPath(SolidColorBrush.ColorProperty))
 
         ' ****************************** 
@@ -89,13 +89,13 @@ Public Module ModuAnimal
             doubleAnim.RepeatBehavior = RepeatBehavior.Forever
         End If
 
-        Dim rtScaleX As New Storyboard()
-        rtScaleX.Children.Add(doubleAnim)
+        Dim myStoryboard As New Storyboard()
+        myStoryboard.Children.Add(doubleAnim)
         Storyboard.SetTarget(doubleAnim, ele)
         ' PropPath is parsed as a WPF property path such as "(Canvas.Left)". A path that does not
         ' resolve on ele throws when Begin runs.
         Storyboard.SetTargetProperty(doubleAnim, New PropertyPath(PropPath))
-        rtScaleX.Begin()
+        myStoryboard.Begin()
     End Sub
     ''' <summary>
     ''' This overload takes the DependencyProperty itself, so no path text has to be parsed.
@@ -115,11 +115,11 @@ Public Module ModuAnimal
             doubleAnim.RepeatBehavior = RepeatBehavior.Forever
         End If
 
-        Dim rtScaleX As New Storyboard()
-        rtScaleX.Children.Add(doubleAnim)
+        Dim myStoryboard As New Storyboard()
+        myStoryboard.Children.Add(doubleAnim)
         Storyboard.SetTarget(doubleAnim, ele)
         Storyboard.SetTargetProperty(doubleAnim, New PropertyPath(PropPath))
-        rtScaleX.Begin()
+        myStoryboard.Begin()
     End Sub
 
     Public Sub AnimalObjRotate(ByVal ele As Object, ByVal fromAngle As Double, ByVal toAngle As Double, _

@@ -203,20 +203,20 @@ Public Module ModuFuns
         Win8 = 5
     End Enum
     Public Function getOsName() As WinOS
-        Dim cpt$ = My.Computer.Info.OSFullName.ToLower
+        Dim osName$ = My.Computer.Info.OSFullName.ToLower
         ' The substring tests run in this order, so a name containing several of them gets the
         ' first match.
-        If cpt.IndexOf("xp") >= 0 Then
+        If osName.IndexOf("xp") >= 0 Then
             Return WinOS.WinXp
-        ElseIf cpt.IndexOf("windows 7") >= 0 Then
+        ElseIf osName.IndexOf("windows 7") >= 0 Then
             Return WinOS.Win7
-        ElseIf cpt.IndexOf("windows 8") >= 0 Then
+        ElseIf osName.IndexOf("windows 8") >= 0 Then
             Return WinOS.Win8
-        ElseIf cpt.IndexOf("2003") >= 0 Then
+        ElseIf osName.IndexOf("2003") >= 0 Then
             Return WinOS.Win2003
-        ElseIf cpt.IndexOf("vista") >= 0 Then
+        ElseIf osName.IndexOf("vista") >= 0 Then
             Return WinOS.Vista
-        ElseIf cpt.IndexOf("2008") >= 0 Then
+        ElseIf osName.IndexOf("2008") >= 0 Then
             Return WinOS.Win2008
         Else
             ' Any name that matches none of the tests, including later Windows versions, is
@@ -370,11 +370,11 @@ Public Module ModuFuns
     Public Function str2Color(ByVal str As String) As System.Windows.Media.Color
         ' Expects at least eight hex digits as AARRGGBB with no leading '#', e.g. "FF00FF00" is
         ' opaque green. Extra characters are ignored and invalid hex throws FormatException.
-        Dim Apha As Short = Convert.ToInt16(str.Substring(0, 2), 16)
+        Dim Alpha As Short = Convert.ToInt16(str.Substring(0, 2), 16)
         Dim Red As Short = Convert.ToInt16(str.Substring(2, 2), 16)
         Dim Green As Short = Convert.ToInt16(str.Substring(4, 2), 16)
         Dim Blue As Short = Convert.ToInt16(str.Substring(6, 2), 16)
-        Return System.Windows.Media.Color.FromArgb(Apha, Red, Green, Blue)
+        Return System.Windows.Media.Color.FromArgb(Alpha, Red, Green, Blue)
     End Function
 
 #End Region
@@ -388,8 +388,8 @@ Public Module ModuFuns
         Dim asm As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly
         ' The resource name is AsmName & "." & CursorName. A missing resource gives Nothing, and
         ' creating the Cursor then fails.
-        Dim rStrem As System.IO.Stream = asm.GetManifestResourceStream(AsmName + "." + CursorName)
-        Dim myCursor As System.Windows.Forms.Cursor = New System.Windows.Forms.Cursor(rStrem)
+        Dim rStream As System.IO.Stream = asm.GetManifestResourceStream(AsmName + "." + CursorName)
+        Dim myCursor As System.Windows.Forms.Cursor = New System.Windows.Forms.Cursor(rStream)
         Return myCursor
     End Function
 #End Region
@@ -406,7 +406,7 @@ Public Module ModuFuns
 #Region "GET 系统当前时间20130701215100000"
     Public Function GetYYYYMMDDHHmmss(Optional ByVal bolWithMillisecond As Boolean = False) As String
         Dim CurNow As Date = Date.Now
-        Dim CurDay As String = CurNow.Year.ToString
+        Dim sYear As String = CurNow.Year.ToString
         Dim sMonth As String = CurNow.Month.ToString
         If Val(sMonth) < 10 Then sMonth = "0" & sMonth
 
@@ -435,7 +435,7 @@ Public Module ModuFuns
                     sMsecond = "0" & sMsecond
             End Select
         End If
-        Return CurDay & sMonth & sDay & sHour & sMinute & sSecond & sMsecond
+        Return sYear & sMonth & sDay & sHour & sMinute & sSecond & sMsecond
     End Function
 #End Region
 End Module
