@@ -157,8 +157,7 @@ Public Class ClsData
 
             Dim sCom As New SqlCommand(strSQL, Cnn)
 
-            Dim rtn As Int64 = sCom.ExecuteNonQuery
-            Return rtn
+            Return sCom.ExecuteNonQuery
         Catch ex As Exception
             Throw (ex)
 
@@ -198,12 +197,12 @@ Public Class ClsData
         Dim strSql As String = "", sCom As SqlCommand
         Dim i As Int16
 
-        Dim Cnn As SqlConnection = New SqlConnection
+        Dim Cnn As SqlConnection
         ' ArrParms must hold at least one entry; all conditions are joined with "and".
-        Fld = CType(ArrParms.GetValue(0), aFieldParm)
+        Fld = ArrParms(0)
         strWh = (Fld.FieldNm & "=" & "@" & Fld.FieldNm)
         For i = 1 To ArrParms.Length - 1
-            Fld = CType(ArrParms.GetValue(i), aFieldParm)
+            Fld = ArrParms(i)
             strWh = (strWh & " and " & Fld.FieldNm & "=" & "@" & Fld.FieldNm)
         Next
         strSql = strSel & " where " & strWh
@@ -212,7 +211,7 @@ Public Class ClsData
         Cnn = Me.GetConn()
         sCom = New SqlCommand(strSql, Cnn)
         For i = 0 To ArrParms.Length - 1
-            Fld = CType(ArrParms.GetValue(i), aFieldParm)
+            Fld = ArrParms(i)
             sCom.Parameters.Add("@" & Fld.FieldNm, Fld.FieldType)
             sCom.Parameters("@" & Fld.FieldNm).Value = Fld.FieldValue
         Next
@@ -229,7 +228,7 @@ Public Class ClsData
     End Function
 
     Public Function ExeCmdWithParms(ByVal ExeCmd As ExecuteCmd, ByVal TableNm As String, ByVal ArrParms() As aFieldParm, ByVal strWhere As String) As Int16
-        Dim Cnn As SqlConnection = New SqlConnection
+        Dim Cnn As SqlConnection
         Dim Fld As aFieldParm, strFld As String, strField As String
         Dim strSql As String = "", sCom As SqlCommand
         Dim i As Int16
@@ -238,21 +237,21 @@ Public Class ClsData
                 strSql = "Insert into " & TableNm & "("
                 ' ArrParms must hold at least one entry. Each FieldNm serves as both column name
                 ' and parameter name, e.g. Insert into T(a,b) values(@a,@b).
-                Fld = CType(ArrParms.GetValue(0), aFieldParm)
+                Fld = ArrParms(0)
                 strFld = Fld.FieldNm
                 strField = "@" & Fld.FieldNm
                 For i = 1 To ArrParms.Length - 1
-                    Fld = CType(ArrParms.GetValue(i), aFieldParm)
+                    Fld = ArrParms(i)
                     strFld = strFld & "," & Fld.FieldNm
                     strField = strField & ",@" & Fld.FieldNm
                 Next
                 strSql = strSql & strFld & ") values(" & strField & ")"
             Case ExecuteCmd.cmdUpdate
                 strSql = "Update " & TableNm & " Set "
-                Fld = CType(ArrParms.GetValue(0), aFieldParm)
+                Fld = ArrParms(0)
                 strField = Fld.FieldNm & "=" & "@" & Fld.FieldNm
                 For i = 1 To ArrParms.Length - 1
-                    Fld = CType(ArrParms.GetValue(i), aFieldParm)
+                    Fld = ArrParms(i)
                     strField = strField & "," & Fld.FieldNm & "=" & "@" & Fld.FieldNm
                 Next
                 ' strWhere is appended verbatim, so it must carry its own "where" keyword, e.g.
@@ -262,10 +261,10 @@ Public Class ClsData
                 ' For selects, strWhere is the column list, not a filter; the filter comes from
                 ' ArrParms.
                 strSql = "Select " & strWhere & " From " & TableNm
-                Fld = CType(ArrParms.GetValue(0), aFieldParm)
+                Fld = ArrParms(0)
                 strField = (Fld.FieldNm & "=" & "@" & Fld.FieldNm)
                 For i = 1 To ArrParms.Length - 1
-                    Fld = CType(ArrParms.GetValue(i), aFieldParm)
+                    Fld = ArrParms(i)
                     strField = strField & " and " & Fld.FieldNm & "=" & "@" & Fld.FieldNm
                 Next
                 strSql = strSql & " where " & strField
@@ -281,7 +280,7 @@ Public Class ClsData
         Cnn = Me.GetConn()
         sCom = New SqlCommand(strSql, Cnn)
         For i = 0 To ArrParms.Length - 1
-            Fld = CType(ArrParms.GetValue(i), aFieldParm)
+            Fld = ArrParms(i)
             sCom.Parameters.Add("@" & Fld.FieldNm, Fld.FieldType)
             sCom.Parameters("@" & Fld.FieldNm).Value = Fld.FieldValue
         Next
@@ -352,7 +351,7 @@ Public Class ClsData
                     tab.Rows(i)("pubdate") = Format(xdt, "yyyy-MM-dd H:mm:ss")
                 Else
                     ' Unparsable dates become the current time.
-                    tab.Rows(i)("pubdate") = CDate(Now()).ToString
+                    tab.Rows(i)("pubdate") = Now().ToString
                 End If
                 ' A row without a link column throws here. The empty Catch then returns the table
                 ' with later rows unchanged.
@@ -428,12 +427,12 @@ Public Class ClsData
         sCom.CommandType = System.Data.CommandType.StoredProcedure ' 
         sCom.CommandText = strProcNm  ' set sql string to command
 
-        Fld = CType(ArrParms.GetValue(0), aFieldParm)
+        Fld = ArrParms(0)
 
         ' add parameters 
         Dim par As SqlParameter
         For i = 0 To ArrParms.Length - 1
-            Fld = CType(ArrParms.GetValue(i), aFieldParm)
+            Fld = ArrParms(i)
             par = New SqlParameter("@" & Fld.FieldNm, Fld.FieldType)
             par.Value = Fld.FieldValue
 

@@ -212,10 +212,7 @@ Public Class ClsData_oledb
 
             cmd = New OleDbCommand(strSQL, cnn)
 
-            Dim RowsAffected As Long
-            RowsAffected = CType(cmd.ExecuteNonQuery(), Long)
-
-            Return RowsAffected
+            Return cmd.ExecuteNonQuery()
         Catch ex As Exception
             Throw ex
 
@@ -263,7 +260,7 @@ Public Class ClsData_oledb
     Public Function ExeSelectWithParams(ByVal strSel As String, ByVal ArrParms() As aFieldParm) As OleDbDataReader
         'SELECT table FROM ...传入参数到sql,'''''''''''
         'ArrParms:参数组
-        Dim cnn As New OleDbConnection()
+        Dim cnn As OleDbConnection
         Dim rs As OleDbDataReader
         Dim cmd As OleDbCommand
         Dim strSql As String = ""
@@ -271,13 +268,13 @@ Public Class ClsData_oledb
         Dim AWhereCmd As String
 
 
-        aField = ArrParms.GetValue(0)
+        aField = ArrParms(0)
         AWhereCmd = aField.FieldNm & "=" & "?"
 
         Dim i As Int16
         ' Starts at 1 because element 0 has already seeded the clause without a leading " and ".
         For i = 1 To ArrParms.Length - 1
-            aField = ArrParms.GetValue(i)
+            aField = ArrParms(i)
             AWhereCmd = AWhereCmd & " and " & aField.FieldNm & "=" & "?"
         Next
         strSql = strSel & " where " & AWhereCmd
@@ -288,7 +285,7 @@ Public Class ClsData_oledb
         cmd = New OleDbCommand(strSql, cnn)
 
         For i = 0 To ArrParms.Length - 1
-            aField = ArrParms.GetValue(i)
+            aField = ArrParms(i)
             cmd.Parameters.Add(New OleDbParameter(aField.FieldNm, aField.FieldValue))
         Next
 
@@ -308,7 +305,7 @@ Public Class ClsData_oledb
     ''' strWhere updates every row. ArrParms needs at least one element.
     ''' </summary>
     Public Function ExeCmdWithParms(ByVal ExeCmd As ExecuteCmd, ByVal TableNm As String, ByVal ArrParms() As aFieldParm, ByVal strWhere As String) As Int16
-        Dim cnn As New OleDbConnection()
+        Dim cnn As OleDbConnection
         Dim cmd As OleDbCommand
         Dim aField As aFieldParm
 
@@ -325,11 +322,11 @@ Public Class ClsData_oledb
         Select Case ExeCmd
             Case ExecuteCmd.cmdInsert
                 strSel = "Insert into " & TableNm & "("
-                aField = ArrParms.GetValue(0)
+                aField = ArrParms(0)
                 strFd = aField.FieldNm
                 strVal = "?"
                 For i = 1 To ArrParms.Length - 1 'ArrParms.Length  参数个数
-                    aField = ArrParms.GetValue(i)
+                    aField = ArrParms(i)
                     strFd = strFd & "," & aField.FieldNm
                     strVal = strVal & ",?"
                 Next
@@ -337,10 +334,10 @@ Public Class ClsData_oledb
 
             Case ExecuteCmd.cmdUpdate
                 strSel = "Update " & TableNm & " Set "
-                aField = ArrParms.GetValue(0)
+                aField = ArrParms(0)
                 strWvalue = aField.FieldNm & "=?"
                 For i = 1 To ArrParms.Length - 1 'ArrParms.Length  参数个数
-                    aField = ArrParms.GetValue(i)
+                    aField = ArrParms(i)
                     strWvalue = strWvalue & "," & aField.FieldNm & "=?"
                 Next
                 strSel = strSel & strWvalue & " " & strWhere
@@ -360,7 +357,7 @@ Public Class ClsData_oledb
         cmd = New OleDbCommand(strSel, cnn)
 
         For i = 0 To ArrParms.Length - 1
-            aField = ArrParms.GetValue(i)
+            aField = ArrParms(i)
             parm = cmd.CreateParameter
             parm.ParameterName = aField.FieldNm
             parm.DbType = New SqlClient.SqlParameter(aField.FieldNm, aField.FieldType).DbType

@@ -62,7 +62,7 @@ Public Module ModuFuns
         Dim buf As New MemoryStream
         ' "jepg" is accepted as a spelling of jpg. Any other unknown type falls back to JPEG,
         ' which drops transparency. ImgType must not be Nothing.
-        Select Case ImgType.ToString.ToLower
+        Select Case ImgType.ToLower
             Case "jpg", "jepg"
                 bmp.Save(buf, System.Drawing.Imaging.ImageFormat.Jpeg)
             Case "bmp"
@@ -93,7 +93,7 @@ Public Module ModuFuns
         Dim encoder As System.Windows.Media.Imaging.BitmapEncoder
         ' "jepg" is accepted as jpg and unknown types fall back to JPEG. GIF output is limited to
         ' a 256-colour palette.
-        Select Case ImgType.ToString.ToLower
+        Select Case ImgType.ToLower
             Case "jpg", "jepg"
                 encoder = New System.Windows.Media.Imaging.JpegBitmapEncoder
             Case "bmp"
@@ -182,15 +182,13 @@ Public Module ModuFuns
 #End Region
 #Region "12. 打开可执行文件"
     Public Sub OpenExe(ByVal exeFn As String)
-        Dim myProcess As New System.Diagnostics.Process
-        myProcess = Process.Start(exeFn)
+        Process.Start(exeFn)
     End Sub
 #End Region
 #Region "13. 打开网页"
     Public Sub OpenUrl(ByVal sUrl As String)
-        Dim myProcess As New System.Diagnostics.Process
         ' This always starts Internet Explorer rather than the default browser.
-        myProcess = Process.Start("IEXPLORE.EXE", sUrl)
+        Process.Start("IEXPLORE.EXE", sUrl)
     End Sub
 #End Region
 #Region "获取操作系统名称"
@@ -238,7 +236,7 @@ Public Module ModuFuns
 
             ' Only the "OK" description counts, so other success codes such as 204 return False.
             Try
-                If objResp.StatusDescription.ToString.ToUpper = "OK" Then
+                If objResp.StatusDescription.ToUpper = "OK" Then
                     Return True
                 Else
                     Return False
