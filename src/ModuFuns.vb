@@ -180,12 +180,12 @@ Public Module ModuFuns
         End If
     End Function
 #End Region
-#Region "12. 打开可执行文件"
+#Region "打开可执行文件"
     Public Sub OpenExe(ByVal exeFn As String)
         Process.Start(exeFn)
     End Sub
 #End Region
-#Region "13. 打开网页"
+#Region "打开网页"
     Public Sub OpenUrl(ByVal sUrl As String)
         ' This always starts Internet Explorer rather than the default browser.
         Process.Start("IEXPLORE.EXE", sUrl)
